@@ -87,6 +87,7 @@ Public Class RS_DLL_InstallManager
             _RestartReportingService(oReportingServiceInfo)
 
         Next
+        RaiseEvent StatusEvent(InstallManagerEventType.Finish, String.Empty)
     End Sub
     Private Function _ExtractInstanceName(ByVal strRegisterKey As String) As String
         Dim intDotIndex As Integer
@@ -117,7 +118,7 @@ Public Class RS_DLL_InstallManager
         RaiseEvent StatusEvent(InstallManagerEventType.StoppingService, strFullInstance)
 
         oSC = System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo() _
-            With {.Arguments = "STOP """ & strFullInstance, _
+            With {.Arguments = "STOP """ & strFullInstance & """", _
                   .WindowStyle = ProcessWindowStyle.Hidden, _
                   .CreateNoWindow = True, _
                   .FileName = "net.exe", _
@@ -132,7 +133,7 @@ Public Class RS_DLL_InstallManager
         ' START runs even when STOP failed, so the service is never left stopped on purpose.
         RaiseEvent StatusEvent(InstallManagerEventType.StartingService, strFullInstance)
         oSC = System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo() _
-           With {.Arguments = "START """ & strFullInstance, _
+           With {.Arguments = "START """ & strFullInstance & """", _
                  .WindowStyle = ProcessWindowStyle.Hidden, _
                  .CreateNoWindow = True, _
                  .FileName = "net.exe", _
