@@ -3,10 +3,6 @@
 ' are kept in a text file in the temp folder, compared case-insensitively.
 Module Net
     Function Main(ByVal args As String()) As Integer
-        If args.Length <> 2 OrElse Not {"STOP", "START"}.Contains(args(0).ToUpperInvariant()) Then
-            Console.Error.WriteLine("Usage: net STOP|START ""<service name>""")
-            Return 1
-        End If
         Dim strStateFile As String = Path.Combine(Path.GetTempPath(), "net-stopped-services.txt")
         Dim colStopped As New List(Of String)
         If File.Exists(strStateFile) Then
