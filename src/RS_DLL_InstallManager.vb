@@ -124,11 +124,12 @@ Public Class RS_DLL_InstallManager
                   .FileName = "net.exe", _
                   .RedirectStandardError = True, _
                   .UseShellExecute = False})
-        oSC.WaitForExit(20000)
-
-        If oSC.ExitCode <> 0 Then ' timeout can happen or error in service
+        If Not oSC.WaitForExit(20000) Then
+            RaiseEvent StatusEvent(InstallManagerEventType.ErrorEvent, "Timeout while stopping " & strFullInstance)
+        ElseIf oSC.ExitCode <> 0 Then ' error in service
             RaiseEvent StatusEvent(InstallManagerEventType.ErrorEvent, oSC.StandardError.ReadToEnd)
         End If
+        oSC.Dispose()
 
         ' START runs even when STOP failed, so the service is never left stopped on purpose.
         RaiseEvent StatusEvent(InstallManagerEventType.StartingService, strFullInstance)
@@ -139,11 +140,12 @@ Public Class RS_DLL_InstallManager
                  .FileName = "net.exe", _
                  .RedirectStandardError = True, _
                  .UseShellExecute = False})
-        oSC.WaitForExit(20000)
-
-        If oSC.ExitCode <> 0 Then ' timeout can happen or error in service
+        If Not oSC.WaitForExit(20000) Then
+            RaiseEvent StatusEvent(InstallManagerEventType.ErrorEvent, "Timeout while starting " & strFullInstance)
+        ElseIf oSC.ExitCode <> 0 Then ' error in service
             RaiseEvent StatusEvent(InstallManagerEventType.ErrorEvent, oSC.StandardError.ReadToEnd)
         End If
+        oSC.Dispose()
     End Sub
     ''' <summary>
     ''' Same steps as ConfigureReportingService, but for the code group named "BarcodeControl".

@@ -165,4 +165,21 @@ Public Class InstallManagerTests
         ' START succeeded: it reported no error.
         Assert.Single(Messages(RS_DLL_InstallManager.InstallManagerEventType.ErrorEvent))
     End Sub
+    <Fact>
+    Public Sub InstallBarcodeDLL_ReportsATimedOutStopAndStartAndGoesOn()
+        Register("MSRS11.MSSQLSERVER", "11.0.2100.60", "SQLPath", LayOut("rs"))
+        ' A net.exe whose first STOP and first START outlast the library's 20-second wait.
+        File.WriteAllText(Path.Combine(strScratch, "net.exe"), "#!/bin/sh" & vbLf & "[ -e ""$0.$1"" ] || { touch ""$0.$1""; sleep 21; }" & vbLf)
+        Process.Start("chmod", "+x net.exe").WaitForExit()
+        Dim strPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", strScratch & ":" & strPath)
+        Try
+            oInstallManager.InstallBarcodeDLL(False)
+        Finally
+            Environment.SetEnvironmentVariable("PATH", strPath)
+        End Try
+
+        Assert.Equal({"Timeout while stopping SQL Server Reporting Services (MSSQLSERVER)", "Timeout while starting SQL Server Reporting Services (MSSQLSERVER)"}, Messages(RS_DLL_InstallManager.InstallManagerEventType.ErrorEvent), StringComparer.OrdinalIgnoreCase)
+        Assert.Equal(RS_DLL_InstallManager.InstallManagerEventType.Finish, colEvents.Last().Key)
+    End Sub
 End Class
