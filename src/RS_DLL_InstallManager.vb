@@ -403,13 +403,19 @@ Public Class RS_DLL_InstallManager
     End Property
     Public Sub InstallFonts(ByVal colFontPaths As List(Of String))
         For Each strFontPath In colFontPaths
-            ' The return value is not checked; the result is judged only by the last Win32 error.
-            ' AddFontResource makes the font available for the session without copying or
-            ' registering the file.
-            AddFontResource(strFontPath)
+            ' AddFontResource returns 0 on failure, and only then is the last Win32 error read. It
+            ' makes the font available for the session only, so an added font is also copied into
+            ' the system Fonts folder, unless already there, and registered, to stay after a reboot.
+            Dim intAdded As Integer = AddFontResource(strFontPath)
             Dim intError As Integer = Runtime.InteropServices.Marshal.GetLastWin32Error()
-            If intError <> 0 Then
+            If intAdded = 0 Then
                 RaiseEvent StatusEvent(InstallManagerEventType.ErrorEvent, "Error While installing font " & strFontPath & " Error code (win32 error code): " & intError)
+            Else
+                Dim strInstalledFont As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Fonts), Path.GetFileName(strFontPath))
+                If Not File.Exists(strInstalledFont) Then File.Copy(strFontPath, strInstalledFont)
+                Using oFontsKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64).CreateSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion\Fonts")
+                    oFontsKey.SetValue(Path.GetFileNameWithoutExtension(strFontPath) & " (TrueType)", Path.GetFileName(strFontPath))
+                End Using
             End If
         Next
     End Sub

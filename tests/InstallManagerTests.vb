@@ -10,6 +10,7 @@ Public Class InstallManagerTests
 
     Private Const SQLServerKey As String = "SOFTWARE\Microsoft\Microsoft SQL Server"
     Private Shared ReadOnly strTempPath As String = Path.GetTempPath()
+    Private Shared ReadOnly strSystemFonts As String = Environment.GetFolderPath(Environment.SpecialFolder.Fonts)
     Private ReadOnly strScratch As String = Path.Combine(strTempPath, Path.GetRandomFileName())
     Private ReadOnly strOldDirectory As String = Environment.CurrentDirectory
     Private ReadOnly colEvents As New List(Of KeyValuePair(Of RS_DLL_InstallManager.InstallManagerEventType, String))
@@ -95,17 +96,26 @@ Public Class InstallManagerTests
             Assert.Empty(Messages(RS_DLL_InstallManager.InstallManagerEventType.ErrorEvent))
         Finally
             File.Delete(strFont)
+            File.Delete(Path.Combine(strSystemFonts, Path.GetFileName(strFont)))
             If bCreated Then Directory.Delete(strFonts)
         End Try
     End Sub
 
     <Fact>
-    Public Sub InstallFonts_AddsEachFontAndReportsAMissingOneWithItsErrorCode()
+    Public Sub InstallFonts_InstallsEachFontAndReportsAMissingOneWithItsErrorCode()
+        Dim strFont As String = Path.Combine(strScratch, Path.GetRandomFileName() & ".ttf")
+        File.Copy("/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf", strFont)
         Dim strMissing As String = Path.Combine(strScratch, "missing.ttf")
+        Try
+            oInstallManager.InstallFonts(New List(Of String) From {strFont, strMissing})
 
-        oInstallManager.InstallFonts(New List(Of String) From {"/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf", strMissing})
-
-        Assert.Equal("Error While installing font " & strMissing & " Error code (win32 error code): 2", Messages(RS_DLL_InstallManager.InstallManagerEventType.ErrorEvent).Single())
+            Assert.Equal("Error While installing font " & strMissing & " Error code (win32 error code): 2", Messages(RS_DLL_InstallManager.InstallManagerEventType.ErrorEvent).Single())
+            ' The added font stays: it is copied into the system Fonts folder and registered.
+            Assert.True(File.Exists(Path.Combine(strSystemFonts, Path.GetFileName(strFont))))
+            Assert.Equal(Path.GetFileName(strFont), Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion\Fonts").GetValue(Path.GetFileNameWithoutExtension(strFont) & " (TrueType)"))
+        Finally
+            File.Delete(Path.Combine(strSystemFonts, Path.GetFileName(strFont)))
+        End Try
     End Sub
 
     <Fact>
@@ -165,6 +175,7 @@ Public Class InstallManagerTests
         ' START succeeded: it reported no error.
         Assert.Single(Messages(RS_DLL_InstallManager.InstallManagerEventType.ErrorEvent))
     End Sub
+
     <Fact>
     Public Sub InstallBarcodeDLL_ReportsATimedOutStopAndStartAndGoesOn()
         Register("MSRS11.MSSQLSERVER", "11.0.2100.60", "SQLPath", LayOut("rs"))
